@@ -20,6 +20,8 @@ Partial Public Class Form1
     Friend WithEvents btnLoad As System.Windows.Forms.Button
 
     Dim ROM As String
+    ' The Start of the area that Read took its species from, for btnSave_Click.
+    Dim Area As Long
     Dim A1, A2, B1, B2, C1, C2, D1, D2, E1, E2, F1, F2, G1, G2, H1, H2, I1, I2, J1, J2, K1, K2, L1, L2 As Byte
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         btnOpen.Select()
@@ -30,6 +32,7 @@ Partial Public Class Form1
     ''' setting SelectedIndex throws.
     ''' </summary>
     Function Read(ByVal Start As Long)
+        Area = Start
         ' FileGet positions are 1-based, so Start + 10 is zero-based byte Start + 9. The byte at
         ' the higher address is the high byte, making each value little-endian.
         FileGet(1, A1, Start + 10)
@@ -192,5 +195,16 @@ Partial Public Class Form1
         ' once.
         ListBox1.SelectedIndex = 0
         btnSave.Select()
+    End Sub
+    Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
+        ' Writes each species back to the two bytes Read takes it from: the low byte at Area + 9,
+        ' the high byte at Area + 10, and so on every 8 bytes. Before Load no area is selected and
+        ' nothing is written.
+        If ListBox1.SelectedIndex = -1 Then Exit Sub
+        Dim Species() As System.Windows.Forms.ComboBox = {ComboBox1, ComboBox2, ComboBox3, ComboBox4, ComboBox5, ComboBox6, ComboBox7, ComboBox8, ComboBox9, ComboBox10, ComboBox11, ComboBox12}
+        For i As Integer = 0 To 11
+            FilePut(1, CByte(Species(i).SelectedIndex Mod 256), Area + 9 + 8 * i)
+            FilePut(1, CByte(Species(i).SelectedIndex \ 256), Area + 10 + 8 * i)
+        Next
     End Sub
 End Class

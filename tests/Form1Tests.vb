@@ -177,4 +177,35 @@ Public Class Form1Tests
                         Assert.Equal(Made(43), Shown(form))
                     End Sub)
     End Sub
+
+    <Fact>
+    Sub SaveWritesTheChosenSpeciesOfTheSelectedArea()
+        OnOwnThread(Sub()
+                        Dim form = Start()
+                        Open(form)
+                        Click(form, "btnLoad")
+                        Areas(form).SelectedIndex = 16
+                        Box(form, 1).SelectedIndex = 300
+                        Box(form, 12).SelectedIndex = 7
+                        Click(form, "btnSave")
+                        Areas(form).SelectedIndex = 17
+                        Assert.Equal(Made(17), Shown(form))
+                        Areas(form).SelectedIndex = 16
+                        Dim saved = Made(16)
+                        saved(0) = 300
+                        saved(11) = 7
+                        Assert.Equal(saved, Shown(form))
+                    End Sub)
+    End Sub
+
+    <Fact>
+    Sub SaveBeforeLoadWritesNothing()
+        OnOwnThread(Sub()
+                        Dim form = Start()
+                        Open(form)
+                        Click(form, "btnSave")
+                        Click(form, "btnLoad")
+                        Assert.Equal(Made(0), Shown(form))
+                    End Sub)
+    End Sub
 End Class
