@@ -12,6 +12,8 @@ Public Class Form1Tests
     Shared ReadOnly Starts As New Dictionary(Of Integer, Long) From {
         {0, 38943620}, {16, 38952948}, {17, 38952524}, {34, 38910124}, {43, 38892316}}
     ReadOnly Rom As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".nds")
+    ' The file type that the file dialog of Open offered.
+    Dim Filter As String
 
     ' The species of slot k of an area in the test ROM: many above 255, some with a low byte
     ' below &H10.
@@ -89,6 +91,7 @@ Public Class Form1Tests
 
     Sub Open(form As Form)
         WhenDialogOpens(Sub(dialog)
+                            Filter = AllControls(dialog).OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDownList).Text
                             AllControls(dialog).OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = Rom
                             Click(dialog, "Open")
                         End Sub)
@@ -123,10 +126,9 @@ Public Class Form1Tests
     <Fact>
     Sub OpenOpensTheChosenRomAndEnablesLoadAndSave()
         OnOwnThread(Sub()
-                        Dim form = Start(), filter As String = Nothing
-                        WhenDialogOpens(Sub(dialog) filter = AllControls(dialog).OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDownList).Text)
+                        Dim form = Start()
                         Open(form)
-                        Assert.Equal("*.nds", filter)
+                        Assert.Equal("*.nds", Filter)
                         Assert.Throws(Of IOException)(Sub() File.OpenRead(Rom).Dispose())
                         Assert.False(form.Controls("btnOpen").Enabled)
                         Assert.True(form.Controls("btnLoad").Enabled)
