@@ -163,6 +163,7 @@ Public Class Form1Tests
                         Assert.True(Areas(form).Enabled)
                         Assert.Equal("Lake Verity", Areas(form).SelectedItem)
                         Assert.Equal(Made(0), Shown(form))
+                        Assert.Same(form.Controls("btnSave"), form.ActiveControl)
                     End Sub)
     End Sub
 
